@@ -480,7 +480,7 @@ Partial Public Class clsJFLtoMXD
             Dim bPoly As Boolean = False
             If esriGeomType = esriGeometryType.esriGeometryPolygon Then bPoly = True
             Dim esriNodes As New List(Of pelritoMaths.dPT3d)
-            Dim FLPoly As ESRI.ArcGIS.Geometry.Polygon = ESRIGeom
+            Dim FLPoly As IPointCollection = ESRIGeom
             For i As Integer = 0 To FLPoly.PointCount - 1
                 Dim point As ESRI.ArcGIS.Geometry.Point = New Point
                 FLPoly.QueryPoint(i, point)
@@ -530,9 +530,9 @@ Partial Public Class clsJFLtoMXD
                 Do While Not ESRIFeatX Is Nothing
                     raiseMessage("Exporting Feature:" & "'" & ESRIFeatX.OID)
                     Dim sJSON As String = "{"
-                    sJSON &= pelritoUtils.mkJSONpair("_CLASS", sJFLClass) & ","
+                    sJSON &= ExportHelper.mkJSONpair("_CLASS", sJFLClass) & ","
                     Dim sWKT As String = ESRIToWKT(ESRIFeatX, ESRIFC.ShapeType)
-                    sJSON &= pelritoUtils.mkJSONpair("_GEOM", sWKT) & ","
+                    sJSON &= ExportHelper.mkJSONpair("_GEOM", sWKT) & ","
                     'now export all the fields in the class for which a corresponding JFL field can be found
 
                     Dim bGotFOID As Boolean = False
@@ -563,13 +563,13 @@ Partial Public Class clsJFLtoMXD
                             bGotFOID = True
                         End If
                         If sAttName <> "" Then
-                            sJSON &= pelritoUtils.mkJSONpair(sAttName, sAttValue) & ","
+                            sJSON &= ExportHelper.mkJSONpair(sAttName, sAttValue) & ","
                         End If
                     Next
                     If Not bGotFOID Then
                         ' For example, class "Tree" with OID 42 gives "Tree-42".
                         Dim sFAKEFOID As String = sJFLClass & "-" & ESRIFeatX.OID
-                        sJSON &= pelritoUtils.mkJSONpair("_FOID", sFAKEFOID) & ","
+                        sJSON &= ExportHelper.mkJSONpair("_FOID", sFAKEFOID) & ","
                     End If
                     ' Each output line ends with "},"; only the trailing comma of the last pair is
                     ' removed.

@@ -267,9 +267,10 @@ Public Class ExportHelper
     End Function
     ''' <summary>
     ''' The form text of the last class is kept in Static variables across all calls. It is reread
-    ''' only when the class name changes, compared case-sensitively.
+    ''' only when the class name changes, compared case-sensitively. sRestyleField receives the
+    ''' form's RestyleField, the field that RestyleOnAttribute restyles on, or "".
     ''' </summary>
-    Public Shared Function FindAppropiateStyle(sClass As String) As String
+    Public Shared Function FindAppropiateStyle(sClass As String, Optional ByRef sRestyleField As String = "") As String
         Static sFRM As String = ""
         Static sLastClass As String = ""
 
@@ -277,6 +278,7 @@ Public Class ExportHelper
         Dim sAnno As String
         Dim sFormName As String
 
+        sRestyleField = ""
         If sLastClass <> sClass Then
             sFormName = pelritoUtils.GetFormFilePath(sClass)
             If Not File.Exists(sFormName) Then
@@ -291,6 +293,7 @@ Public Class ExportHelper
         If sStyling = "" Then
             sStyling = "Blue,3"
         End If
+        sRestyleField = pelritoUtils.ExtractJSONfield("RestyleField", sFRM)
         sAnno = pelritoUtils.ExtractJSONfield("MapAnno", sFRM)
         ' MapAnno is appended only when it converts to a positive number, so "Red,2" with MapAnno
         ' 5 gives "Red,2,5".
@@ -301,6 +304,17 @@ Public Class ExportHelper
         Return sStyling
 
     End Function
+
+    ''' <summary>
+    ''' Sets the line's _STYLE to the style that the class's form file gives, as
+    ''' Restyle_value:"style", for the value the line holds in sRestyleField. A value that the
+    ''' form gives no style for leaves the line as it was.
+    ''' </summary>
+    Public Shared Sub RestyleOnAttribute(ByRef sJFLline As String, sRestyleField As String, sClass As String)
+        Dim sFRM As String = pelritoUtils.ReadCompleteFile(pelritoUtils.GetFormFilePath(sClass))
+        Dim sStyle As String = pelritoUtils.ExtractJSONfield("Restyle_" & pelritoUtils.ExtractJSONfield(sRestyleField, sJFLline), sFRM)
+        If sStyle <> "" Then sJFLline = pelritoUtils.ReplaceJSONfield("_STYLE", sStyle, sJFLline)
+    End Sub
 
     ''' <summary>
     ''' ("A","b") gives A:"b", with the key unquoted as in mkJobHeader.

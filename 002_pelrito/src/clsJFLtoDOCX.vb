@@ -85,7 +85,7 @@ Public Class clsJFLtoDOCX
             ' The field name is the second ":"-separated part of the placeholder and the scale is
             ' the third.
             Dim sField As String = pelritoUtils.getCSVField(1, sText, ":").Trim
-            Dim sLibrary As String = pelritoUtils.GetMyKmaticDesktopImageLibraryFolder()
+            Dim sLibrary As String = pelritoUtils.GetMyDaldarixDesktopImageLibraryFolder()
             ' The field value is looked up first in the image library and then beside the job
             ' file. A candidate that resolves outside its folder, for example "..\x.jpg", is
             ' blanked instead of used.
@@ -585,7 +585,7 @@ Public Class clsJFLtoDOCX
         If System.IO.File.Exists(sTemplateDOCX) Then
             iFileFlag = 2
             bProcessPhotos = False
-            Dim sod As String = pelritoUtils.GetMyKmaticDesktopDataFolder() & "\PostCodes"
+            Dim sod As String = pelritoUtils.GetMyDaldarixDesktopDataFolder() & "\PostCodes"
 
             If Not System.IO.Directory.Exists(sod) Then sod = "E:\OS\Downloaded PostCodes"
             If System.IO.Directory.Exists(sod) Then _myPostCoder = New clsPostCodeFinder(sod)

@@ -280,6 +280,24 @@ Public Class pelritoMaths
     End Function
 
     ''' <summary>
+    ''' The size of a POLYGON's area, whichever way its ring runs.
+    ''' </summary>
+    Public Shared Function CalcTotalAreaFromWkt(ByVal sWKT As String) As Double
+        Dim pts As New List(Of pelritoMaths.dPT3d)
+        WKTtoPTS(sWKT, pts)
+        Return Math.Abs(CalcTotalArea(pts))
+    End Function
+
+    ''' <summary>
+    ''' A LINESTRING's length, or a POLYGON's perimeter with its closing edge.
+    ''' </summary>
+    Public Shared Function CalcTotalLengthFromWkt(ByVal sWKT As String) As Double
+        Dim pts As New List(Of pelritoMaths.dPT3d)
+        WKTtoPTS(sWKT, pts)
+        Return CalcTotalLength(pts, sWKT.StartsWith("POLYGON"))
+    End Function
+
+    ''' <summary>
     ''' Uses the first vertex as the centre. Ring i has radius dSpacing * i, so ring 0 collapses
     ''' onto the centre. Each ring has 73 points from 0 to 360 degrees inclusive, so it closes on
     ''' itself. Because everything is one LINESTRING, each ring joins the next by a step due north.

@@ -378,7 +378,7 @@ Public Class clsJFLtoPostGIS
             Dim sVal As String = pelritoUtils.getCSVRemainingFields(1, sEntry, ":").trim
             sVal = sVal.Trim(",")
             If sField <> "" Then
-                sJSNwallpaper = sJSNwallpaper & pelritoUtils.mkJSONpair(sField, sVal) & ","
+                sJSNwallpaper = sJSNwallpaper & ExportHelper.mkJSONpair(sField, sVal) & ","
             End If
 
         Next
@@ -396,12 +396,12 @@ Public Class clsJFLtoPostGIS
         sValue = kmaticizeJSON(sValue)
         If sGEOM.StartsWith("POLYGON") Then
             Dim dArea = pelritoMaths.CalcTotalAreaFromWkt(sGEOM)
-            sValue = sValue & "," & pelritoUtils.mkJSONpair("geomarea", dArea.ToString("0.0"))
+            sValue = sValue & "," & ExportHelper.mkJSONpair("geomarea", dArea.ToString("0.0"))
             Dim dPerim = pelritoMaths.CalcTotalLengthFromWkt(sGEOM)
-            sValue = sValue & "," & pelritoUtils.mkJSONpair("geomperim", dPerim.ToString("0.0"))
+            sValue = sValue & "," & ExportHelper.mkJSONpair("geomperim", dPerim.ToString("0.0"))
         ElseIf sGEOM.StartsWith("LINESTRING") Then
             Dim dLen = pelritoMaths.CalcTotalLengthFromWkt(sGEOM)
-            sValue = sValue & "," & pelritoUtils.mkJSONpair("geomlen", dLen.ToString("0.0"))
+            sValue = sValue & "," & ExportHelper.mkJSONpair("geomlen", dLen.ToString("0.0"))
         End If
         sValue = sValue.Replace(",featclass:", ",exfeatclass:")
 
@@ -448,14 +448,14 @@ Public Class clsJFLtoPostGIS
             reader = cmd.ExecuteReader()
             Dim swOutputfile As New IO.StreamWriter(sFile)
             Do While reader.Read
-                Dim sFOID = pelritoUtils.mkJSONpair("_FOID", reader.GetValue(0).ToString)
+                Dim sFOID = ExportHelper.mkJSONpair("_FOID", reader.GetValue(0).ToString)
                 Dim sGEOM As String = reader.GetValue(1).ToString
                 '20Sep15 1 sw polygons from AD
                 If sGEOM.StartsWith("POLYGON") Then sGEOM = sGEOM.Replace("((", "(").Replace("))", ")")
                 If sGEOM.StartsWith("POINT Z") Then sGEOM = sGEOM.Replace("POINT Z ", "POINT")
                 If sGEOM.StartsWith("POLYGON Z") Then sGEOM = sGEOM.Replace("POLYGON Z ", "POLYGON")
                 If sGEOM.StartsWith("LINESTRING Z") Then sGEOM = sGEOM.Replace("LINESTRING Z ", "LINESTRING")
-                Dim sGEOMpair As String = pelritoUtils.mkJSONpair("_GEOM", sGEOM)
+                Dim sGEOMpair As String = ExportHelper.mkJSONpair("_GEOM", sGEOM)
                 Dim sGeomVal As String = ""
                 Dim sb As New Text.StringBuilder
                 Dim bParent As Boolean = False
@@ -475,7 +475,7 @@ Public Class clsJFLtoPostGIS
                             If _bAutoDetectParents Then bParent = True
                         End If
                     Else
-                        sb.Append(pelritoUtils.mkJSONpair(sField, sVal) & ",")
+                        sb.Append(ExportHelper.mkJSONpair(sField, sVal) & ",")
                         If bIsKGeneric And sField = "featclass" Then sClass = sVal
                     End If
                 Next
@@ -499,7 +499,7 @@ Public Class clsJFLtoPostGIS
 
                 sNewLay = sNewLay.Replace("_STYLE", "_OLDSTYLE")
 
-                Dim sJFLline As String = "{" & pelritoUtils.mkJSONpair("_CLASS", sClass) & "," & sFOID & "," & sGEOMpair & "," & sStyle & "," & sNewLay & "},"
+                Dim sJFLline As String = "{" & ExportHelper.mkJSONpair("_CLASS", sClass) & "," & sFOID & "," & sGEOMpair & "," & sStyle & "," & sNewLay & "},"
 
                 If sRestyleField <> "" Then ExportHelper.RestyleOnAttribute(sJFLline, sRestyleField, sClass)
                 If _bAlwaysSendGray Then sJFLline = UpdateStyleColor(sJFLline, "Gray")
