@@ -19,7 +19,7 @@ Public Class clsJFLtoDOCX
             If sBase = "" Then sBase = "."
             ' The trailing separator stops "C:\Lib" from matching "C:\Library\x". An empty base
             ' means the current directory. Any path that throws while resolving counts as outside.
-            Dim sFullBase As String = Path.GetFullPath(sBase).TrimEnd("\"c, "/"c) & "\"
+            Dim sFullBase As String = Path.GetFullPath(sBase).TrimEnd("\"c, "/"c) & Path.DirectorySeparatorChar
             Dim sFull As String = Path.GetFullPath(sPath)
             Return sFull.StartsWith(sFullBase, StringComparison.OrdinalIgnoreCase)
         Catch ex As Exception

@@ -755,8 +755,9 @@ Public Class pelritoMaths
             dChnSum = dChnSum + sSegLen
         Next i
 
-        ' A completed For loop leaves i at Count - 1, one past the last segment.
-        If i > pts.Count - 2 Then i = pts.Count - 2 ' safety for the use of the right hand most seg.
+        ' A completed For loop leaves i at Count - 1, one past the last segment, and has counted that
+        ' segment's length: step back onto its start.
+        If i > pts.Count - 2 Then i = pts.Count - 2 : dChnSum = dChnSum - sSegLen ' safety for the use of the right hand most seg.
 
         pRet.X = pts(i).X
         pRet.Y = pts(i).Y
