@@ -43,7 +43,7 @@ Friend Module Fixture
             Dim tbl As W.Table = Nothing
             For Each s As String In sLines
                 If s.StartsWith("|") Then
-                    If tbl Is Nothing Then tbl = body.AppendChild(New W.Table)
+                    If tbl Is Nothing Then tbl = body.AppendChild(New W.Table(New W.TableProperties, New W.TableGrid))
                     tbl.AppendChild(New W.TableRow(s.Trim("|"c).Split("|"c).Select(Function(c) New W.TableCell(Para(c)))))
                 Else
                     tbl = Nothing

@@ -8,6 +8,7 @@ Imports DocumentFormat.OpenXml
 Imports DocumentFormat.OpenXml.Packaging
 Imports W = DocumentFormat.OpenXml.Wordprocessing
 Imports A = DocumentFormat.OpenXml.Drawing
+Imports DW = DocumentFormat.OpenXml.Drawing.Wordprocessing
 
 Namespace Word
 
@@ -111,6 +112,13 @@ Namespace Word
         End Function
 
         ''' <summary>
+        ''' A drawing id that no picture in the document has yet.
+        ''' </summary>
+        Friend Function NextDrawingId() As UInteger
+            Return Body.Descendants(Of DW.DocProperties).Select(Function(d) d.Id.Value).DefaultIfEmpty(0UI).Max + 1UI
+        End Function
+
+        ''' <summary>
         ''' Adds at the end of the body, before its closing section properties.
         ''' </summary>
         Friend Sub Append(ByVal e As OpenXmlElement)
@@ -131,6 +139,11 @@ Namespace Word
         ''' </summary>
         Public Sub AddNode(ByVal n As Node)
             Dim e As OpenXmlElement = n.Element.CloneNode(True)
+            Dim iId As UInteger = NextDrawingId()
+            For Each dp As DW.DocProperties In e.Descendants(Of DW.DocProperties)
+                dp.Id = iId
+                iId += 1UI
+            Next
             For Each blip As A.Blip In e.Descendants(Of A.Blip)
                 Dim src As OpenXmlPart = n.Owner.Package.MainDocumentPart.GetPartById(blip.Embed)
                 Dim dst As ImagePart = Package.MainDocumentPart.AddImagePart(src.ContentType)
@@ -230,7 +243,7 @@ Namespace Word
             Using s As New FileStream(sPath, FileMode.Open, FileAccess.Read)
                 part.FeedData(s)
             End Using
-            Dim iId As Integer = main.Document.Descendants(Of A.Blip).Count + 1
+            Dim iId As UInteger = Owner.NextDrawingId()
             Dim d As New W.Drawing(
                 "<w:drawing xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main"" xmlns:wp=""http://schemas.openxmlformats.org/drawingml/2006/wordprocessingDrawing"" xmlns:a=""http://schemas.openxmlformats.org/drawingml/2006/main"" xmlns:pic=""http://schemas.openxmlformats.org/drawingml/2006/picture"" xmlns:r=""http://schemas.openxmlformats.org/officeDocument/2006/relationships"">" &
                 "<wp:inline><wp:extent cx=""1219200"" cy=""914400""/><wp:docPr id=""" & iId & """ name=""Picture " & iId & """/>" &
@@ -369,7 +382,7 @@ Namespace Word
             Set(ByVal value As Double)
                 _dWidth = value
                 Dim cx As Long = CLng(value * 12700)
-                _drawing.Descendants(Of DocumentFormat.OpenXml.Drawing.Wordprocessing.Extent).First.Cx = cx
+                _drawing.Descendants(Of DW.Extent).First.Cx = cx
                 _drawing.Descendants(Of A.Extents).First.Cx = cx
             End Set
         End Property
@@ -381,7 +394,7 @@ Namespace Word
             Set(ByVal value As Double)
                 _dHeight = value
                 Dim cy As Long = CLng(value * 12700)
-                _drawing.Descendants(Of DocumentFormat.OpenXml.Drawing.Wordprocessing.Extent).First.Cy = cy
+                _drawing.Descendants(Of DW.Extent).First.Cy = cy
                 _drawing.Descendants(Of A.Extents).First.Cy = cy
             End Set
         End Property
