@@ -17,7 +17,7 @@ Public Class DocxTests
         Assert.Equal({"Tree_A-B-T1.docx"}, Directory.GetFiles(sWork & "/out_Files", "*.docx").Select(Function(f) Path.GetFileName(f)))
         Dim sDoc As String = sWork & "/out_Files/Tree_A-B-T1.docx"
         Assert.Equal("Tree A-B-T1 at 1.000 2.000 3.000" & vbLf & "Height: 5" & vbLf & vbLf & "Species|Oak", DocText(sDoc))
-        Assert.Equal(1, ImageCount(sDoc))
+        Assert.Equal({"128x96"}, Images(sDoc))
         Assert.True(File.Exists(sWork & "/out_Files/p1.jpg"))
 
         Write(Kmatic & "/Settings.txt", "DOCXFILENAMEFIELD:""Species""")
@@ -40,7 +40,7 @@ Public Class DocxTests
         Assert.Equal({"Complete.docx"}, Directory.GetFiles(sWork & "/out_Files", "*.docx").Select(Function(f) Path.GetFileName(f)))
         Dim sDoc As String = sWork & "/out_Files/Complete.docx"
         Assert.Equal("Survey report" & vbLf & "A-B-T2 AB1 2BB" & vbLf & vbLf & "A-B-T1 AB1 1AA" & vbLf, DocText(sDoc))
-        Assert.Equal(2, ImageCount(sDoc))
+        Assert.Equal({"64x48", "64x48"}, Images(sDoc))
     End Sub
 
     <Fact>
@@ -87,6 +87,6 @@ Public Class DocxTests
                                    "{_CLASS:""Tree"",_FOID:""T2"",_GEOM:""POINT(4 5 6)"",_EDITTED:""01/03/2026 09:30:00""},")
         Assert.True(New clsJFLtoDOCX().ProduceTitleBlock(sWork & "/title.docx", sJFL))
         Assert.Equal("Job Job9 from 01/03/2026 09:30:00 to 02/03/2026 10:00:00 at 4.000 5.000" & vbLf, DocText(sWork & "/title.docx"))
-        Assert.Equal(1, ImageCount(sWork & "/title.docx"))
+        Assert.Equal({"56x56"}, Images(sWork & "/title.docx"))
     End Sub
 End Class

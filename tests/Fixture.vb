@@ -67,9 +67,14 @@ Friend Module Fixture
         End Using
     End Function
 
-    Friend Function ImageCount(sPath As String) As Integer
+    ''' <summary>
+    ''' Each picture whose image the document holds, as its width x height in points.
+    ''' </summary>
+    Friend Function Images(sPath As String) As IEnumerable(Of String)
         Using doc As WordprocessingDocument = WordprocessingDocument.Open(sPath, False)
-            Return doc.MainDocumentPart.Document.Descendants(Of DocumentFormat.OpenXml.Drawing.Blip).Count(Function(b) doc.MainDocumentPart.GetPartById(b.Embed) IsNot Nothing)
+            Return doc.MainDocumentPart.Document.Descendants(Of DocumentFormat.OpenXml.Drawing.Wordprocessing.Inline).
+                Where(Function(i) doc.MainDocumentPart.GetPartById(i.Descendants(Of DocumentFormat.OpenXml.Drawing.Blip).First.Embed) IsNot Nothing).
+                Select(Function(i) i.Extent.Cx.Value / 12700 & "x" & i.Extent.Cy.Value / 12700).ToList
         End Using
     End Function
 End Module

@@ -120,12 +120,11 @@ Public Class pelritoUtils
     End Function
 
     ''' <summary>
-    ''' 0 for text that is not a number; "." is the decimal point in any culture.
+    ''' The number that the text starts with, as Val reads it: "." is the decimal point in any
+    ''' culture, "2}" gives 2, and text that is not a number gives 0.
     ''' </summary>
     Public Shared Function toDouble(ByVal sText As String) As Double
-        Dim d As Double
-        If sText Is Nothing OrElse Not Double.TryParse(sText.Trim, NumberStyles.Float, CultureInfo.InvariantCulture, d) Then Return 0
-        Return d
+        Return Val(sText)
     End Function
 
     Public Shared Function toInt(ByVal sText As String) As Integer
