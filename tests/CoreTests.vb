@@ -77,8 +77,10 @@ Public Class CoreTests
         Dim sRestyle As String = "?"
         Assert.Equal("Red,2,5", ExportHelper.FindAppropiateStyle("Hedge", sRestyle))
         Assert.Equal("Kind", sRestyle)
-        Assert.Equal("Blue,3", ExportHelper.FindAppropiateStyle("NoFormHere", sRestyle))
-        Assert.Equal("", sRestyle)
+        For i As Integer = 1 To 2
+            Assert.Equal("Blue,3", ExportHelper.FindAppropiateStyle("NoFormHere", sRestyle))
+            Assert.Equal("", sRestyle)
+        Next
         Assert.Equal("A:""b""", ExportHelper.mkJSONpair("A", "b"))
     End Sub
 

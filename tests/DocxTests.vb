@@ -1,3 +1,6 @@
+Imports DocumentFormat.OpenXml.Packaging
+Imports W = DocumentFormat.OpenXml.Wordprocessing
+
 Public Class DocxTests
 
     Private Const TreeT1 As String = "{_CLASS:""Tree"",_FOID:""A-B-T1"",_GEOM:""POINT(1 2 3)"",Height:""5"",Species:""Oak"",Photo:""p1.jpg""},"
@@ -49,11 +52,20 @@ Public Class DocxTests
         MakeDocx(Forms & "/Templates/Tree.docx", "Tree {FOID}")
         MakeDocx(Forms & "/Templates/Wall.docx", "Wall {FOID}", "")
         MakeDocx(Forms & "/Templates/MasterTemplate.docx", "Line walk")
+        Using doc As WordprocessingDocument = WordprocessingDocument.Open(Forms & "/Templates/MasterTemplate.docx", True)
+            doc.MainDocumentPart.Document.Body.AppendChild(New W.SectionProperties(New W.PageSize With {.Width = 11906UI, .Height = 16838UI}, New W.PageMargin With {.Top = 720, .Bottom = 720, .Left = 900UI, .Right = 900UI}))
+        End Using
         Dim sJFL As String = Write(sWork & "/job.jfl", TreeT1, "{_CLASS:""Wall"",_FOID:""A-B-W1""},", TreeT2)
         Call New clsJFLtoDOCX().ConvertJFLtoDOCX(sJFL, sWork & "/out.docx", False)
-        ' A section break is a paragraph of its own, and the new section starts with an empty one.
-        Assert.Equal({"Line walkAppendix - Tree", "Tree T1", "", "", "Tree T2", "", "Appendix - Wall", "Wall W1", "", ""},
+        ' A section break is a paragraph of its own, and the new section starts with an empty one;
+        ' the master's own section properties close the body.
+        Assert.Equal({"Line walkAppendix - Tree", "Tree T1", "", "", "Tree T2", "", "Appendix - Wall", "Wall W1", "", "", ""},
                      DocText(sWork & "/out_Files/Complete.docx").Split(CChar(vbLf)))
+        ' Every section break keeps the master's page size and margins.
+        Using doc As WordprocessingDocument = WordprocessingDocument.Open(sWork & "/out_Files/Complete.docx", False)
+            Assert.Equal(Enumerable.Repeat("<w:sectPr xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:type w:val=""nextPage"" /><w:pgSz w:w=""11906"" w:h=""16838"" /><w:pgMar w:top=""720"" w:right=""900"" w:bottom=""720"" w:left=""900"" /></w:sectPr>", 3),
+                         doc.MainDocumentPart.Document.Body.Descendants(Of W.ParagraphProperties).Select(Function(p) p.SectionProperties?.OuterXml).Where(Function(x) x IsNot Nothing))
+        End Using
     End Sub
 
     <Fact>

@@ -20,8 +20,8 @@ Public Class PostGisTests
     ''' <summary>
     ''' The connection file that ReadConnectionSettings reads: server;port;database;user;password;ssl.
     ''' </summary>
-    Private Shared Function Connection(sWork As String) As String
-        File.WriteAllText(sWork & "/pg.txt", "127.0.0.1;55432;pelrito;pelrito;pelrito;0")
+    Private Shared Function Connection(sWork As String, Optional sSSL As String = "0") As String
+        File.WriteAllText(sWork & "/pg.txt", "127.0.0.1;55432;pelrito;pelrito;pelrito;" & sSSL)
         Return sWork & "/pg.txt"
     End Function
 
@@ -109,6 +109,10 @@ Public Class PostGisTests
         Dim sWork As String = Reset()
         Assert.Equal(42, New clsJFLtoPostGIS().SimpleQuery(Connection(sWork), "", "SELECT 6 * 7"))
         Assert.Equal(-1, New clsJFLtoPostGIS().SimpleQuery(Connection(sWork), "", "SELECT * FROM [no such table]"))
+        ' ssl 1 asks for an encrypted connection; the server that .ci/run starts has ssl on.
+        Const sSSLUsed As String = "SELECT count(*) FROM pg_stat_ssl WHERE pid = pg_backend_pid() AND ssl"
+        Assert.Equal(0, New clsJFLtoPostGIS().SimpleQuery(Connection(sWork), "", sSSLUsed))
+        Assert.Equal(1, New clsJFLtoPostGIS().SimpleQuery(Connection(sWork, "1"), "", sSSLUsed))
     End Sub
 
     <Fact>

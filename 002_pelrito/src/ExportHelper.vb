@@ -283,6 +283,7 @@ Public Class ExportHelper
             sFormName = pelritoUtils.GetFormFilePath(sClass)
             If Not File.Exists(sFormName) Then
                 sLastClass = sClass
+                sFRM = ""
                 Return "Blue,3"
             End If
             sFRM = pelritoUtils.ReadCompleteFile(sFormName)

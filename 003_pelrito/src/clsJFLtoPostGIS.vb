@@ -46,7 +46,7 @@ Public Class clsJFLtoPostGIS
     Private Function ConnectNow(sHost As String, iPort As Integer, sDB As String, sUser As String, sPass As String, bSSL As Boolean) As Boolean
         Dim sConstr As String = "Server=" & sHost & ";UID=" & sUser & ";PWD=" & sPass & ";Database=" & sDB & ";Port=" & iPort.ToString & ";"
         If bSSL Then
-            sConstr = sConstr & "SSL=True;"
+            sConstr = sConstr & "SSL Mode=Require;Trust Server Certificate=true;"
         End If
         Dim sSpecificSRID As String = pelritoUtils.GetConfigSetting("SRID")
         If sSpecificSRID.Contains("-") Then

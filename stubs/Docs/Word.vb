@@ -187,10 +187,15 @@ Namespace Word
         End Function
 
         ''' <summary>
-        ''' A page break into a new section, which starts with an empty paragraph.
+        ''' A page break into a new section, which starts with an empty paragraph. The section it
+        ''' ends keeps the page setup of the document's last section.
         ''' </summary>
         Public Sub AddSection()
-            _doc.Append(New W.Paragraph(New W.ParagraphProperties(New W.SectionProperties(New W.SectionType With {.Val = W.SectionMarkValues.NextPage}))))
+            Dim sect As W.SectionProperties = _doc.Body.Elements(Of W.SectionProperties).LastOrDefault
+            sect = If(sect Is Nothing, New W.SectionProperties, sect.CloneNode(True))
+            sect.RemoveAllChildren(Of W.SectionType)()
+            sect.InsertAfter(New W.SectionType With {.Val = W.SectionMarkValues.NextPage}, sect.Elements.LastOrDefault(Function(e) TypeOf e Is W.HeaderReference OrElse TypeOf e Is W.FooterReference OrElse TypeOf e Is W.FootnoteProperties OrElse TypeOf e Is W.EndnoteProperties))
+            _doc.Append(New W.Paragraph(New W.ParagraphProperties(sect)))
             _doc.Append(New W.Paragraph)
         End Sub
     End Class
