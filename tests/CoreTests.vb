@@ -95,6 +95,16 @@ Public Class CoreTests
         Write(sWork & "/c.csv", """CC1 1CC"",x,4950,4950")
         Assert.Equal("AB1 2BB", pc.FindPostCode(4950, 4950))
         Assert.Equal("ZZ9 9ZZ", pc.FindPostCode(89000, 89000))
+        ' A remembered file that holds no lines any more sends the lookup back to the folder.
+        Write(sWork & "/b.csv")
+        Assert.Equal("CC1 1CC", pc.FindPostCode(4950, 4950))
+        ' A file with no lines gives no postcode, whichever way the folder lists it.
+        For Each sEmpty As String In {"a", "b"}
+            For Each sName As String In {"a", "b"}
+                Write(sWork & "/e/" & sName & ".csv", If(sName = sEmpty, {}, {"""EE1 1EE"",x,0,0"}))
+            Next
+            Assert.Equal("EE1 1EE", New clsPostCodeFinder(sWork & "/e").FindPostCode(1, 1))
+        Next
     End Sub
 
     <Fact>
@@ -150,7 +160,7 @@ Public Class CoreTests
               "{_CLASS:""Zone"",_FOID:""Z2"",_EXTENTS:""RECTANGLE(20 20,30 30)"",_GEOM:""POLYGON(20 20,30 20,30 30,20 30)""},")
         Assert.Contains("Z1", pelritoMaths.PointInPolygon(sWork & "/Zones.JFL", New P(5, 2, 0)))
         Assert.Equal("", pelritoMaths.PointInPolygon(sWork & "/Zones.JFL", New P(5, 8, 0)))
-        Dim sIndex As String = Write(sWork & "/zones.inx", "Zones,0,40,40,0", "Other,100,140,140,100")
+        Dim sIndex As String = Write(sWork & "/zones.inx", "Zones,0,0,40,40", "Other,100,100,140,140")
         Assert.StartsWith("{_CLASS:""Zone"",_FOID:""Z2""", pelritoMaths.PointInPolygonGroup(sIndex, New P(25, 25, 0)))
         Assert.Equal("", pelritoMaths.PointInPolygonGroup(sIndex, New P(50, 25, 0)))
     End Sub

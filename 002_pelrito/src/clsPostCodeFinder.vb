@@ -16,32 +16,32 @@ Public Class clsPostCodeFinder
         Dim dBestDistance As Double
         Dim dThisDistance As Double
         Dim sRet As String = ""
-        Dim strRead As New StreamReader(sCSV)
         Dim sLine As String
         Dim sFields() As String
         Dim dOddsX As Double
         Dim dOddsY As Double
 
         dBestDistance = -1
-        Do
-            sLine = strRead.ReadLine
-            If sLine Is Nothing Then
-                Exit Do
-            End If
-            ' Each line needs at least four comma fields: the postcode in field 0 and X and Y in
-            ' fields 2 and 3.
-            sFields = sLine.Split(","c)
-            dOddsX = pelritoUtils.toDouble(sFields(2))
-            dOddsY = pelritoUtils.toDouble(sFields(3))
-            dThisDistance = pelritoMaths.GetDist(dX, dY, dOddsX, dOddsY)
-            ' The -1 sentinel makes the first line always win. Strict < keeps the earliest line
-            ' when distances tie.
-            If (dThisDistance < dBestDistance) Or (dBestDistance = -1) Then
-                dBestDistance = dThisDistance
-                sRet = sFields(0).Replace("""", "")
-            End If
-        Loop
-        strRead.Close()
+        Using strRead As New StreamReader(sCSV)
+            Do
+                sLine = strRead.ReadLine
+                If sLine Is Nothing Then
+                    Exit Do
+                End If
+                ' Each line needs at least four comma fields: the postcode in field 0 and X and Y in
+                ' fields 2 and 3.
+                sFields = sLine.Split(","c)
+                dOddsX = pelritoUtils.toDouble(sFields(2))
+                dOddsY = pelritoUtils.toDouble(sFields(3))
+                dThisDistance = pelritoMaths.GetDist(dX, dY, dOddsX, dOddsY)
+                ' The -1 sentinel makes the first line always win. Strict < keeps the earliest line
+                ' when distances tie.
+                If (dThisDistance < dBestDistance) Or (dBestDistance = -1) Then
+                    dBestDistance = dThisDistance
+                    sRet = sFields(0).Replace("""", "")
+                End If
+            Loop
+        End Using
 
         dDistance = dBestDistance
         Return sRet
@@ -58,8 +58,8 @@ Public Class clsPostCodeFinder
         For Each sFILE As String In Directory.GetFiles(_sDataFolder, "*.csv")
             sThis = FindInSingleFile(dX, dY, sFILE, dThisDistance)
             ' The first file is always taken because sRet is still empty. Later files replace it
-            ' only when strictly closer.
-            If (sRet = "") Or (dThisDistance < dDistance) Then
+            ' only when strictly closer; a file with no lines (distance -1) never does.
+            If (sRet = "") Or (dThisDistance >= 0 And dThisDistance < dDistance) Then
                 sRet = sThis
                 dDistance = dThisDistance
                 sFoundInCSV = sFILE
@@ -79,10 +79,10 @@ Public Class clsPostCodeFinder
         dDistance = 0
         If _sLastFile <> "" Then
             ' If the remembered file gives a match under 1000 (in GetDist's units), the folder
-            ' scan is skipped.
+            ' scan is skipped; a remembered file with no lines (distance -1) gives none.
             sPostCode = FindInSingleFile(dX, dY, _sLastFile, dDistance)
             'If close to previous postcode odds, then just use this
-            If dDistance < 1000 Then
+            If dDistance >= 0 And dDistance < 1000 Then
                 Return sPostCode
 
             End If

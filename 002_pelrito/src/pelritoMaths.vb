@@ -578,43 +578,43 @@ Public Class pelritoMaths
 
         PointInPolygon = ""
         If Not File.Exists(sJFL) Then Return ""
-        Dim myReader As IO.StreamReader = New IO.StreamReader(sJFL)
-        Do
-            Dim sJSON As String = myReader.ReadLine
-            If sJSON Is Nothing Then Exit Do
-            Dim sEXTENT As String = pelritoUtils.ExtractJSONfield("_EXTENTS", sJSON)
+        Using myReader As IO.StreamReader = New IO.StreamReader(sJFL)
+            Do
+                Dim sJSON As String = myReader.ReadLine
+                If sJSON Is Nothing Then Exit Do
+                Dim sEXTENT As String = pelritoUtils.ExtractJSONfield("_EXTENTS", sJSON)
 
-            If sEXTENT <> "" Then
+                If sEXTENT <> "" Then
 
-                sEXTENT = sEXTENT.Replace("RECTANGLE", "LINESTRING")
-                Dim bounds As New List(Of dPT3d)
-                pelritoMaths.WKTtoPTS(sEXTENT, bounds)
-                If dPT.X > bounds.First.X And dPT.X < bounds.Last.X Then
-                    If dPT.Y > bounds.First.Y And dPT.Y < bounds.Last.Y Then
+                    sEXTENT = sEXTENT.Replace("RECTANGLE", "LINESTRING")
+                    Dim bounds As New List(Of dPT3d)
+                    pelritoMaths.WKTtoPTS(sEXTENT, bounds)
+                    If dPT.X > bounds.First.X And dPT.X < bounds.Last.X Then
+                        If dPT.Y > bounds.First.Y And dPT.Y < bounds.Last.Y Then
 
-                        Dim sGEOM As String = pelritoUtils.ExtractJSONfield("_GEOM", sJSON)
-                        Dim pts As New List(Of pelritoMaths.dPT3d)
-                        pelritoMaths.WKTtoPTS(sGEOM, pts)
-                        If pelritoMaths.PointInActualPolygon(dPT, pts) Then
+                            Dim sGEOM As String = pelritoUtils.ExtractJSONfield("_GEOM", sJSON)
+                            Dim pts As New List(Of pelritoMaths.dPT3d)
+                            pelritoMaths.WKTtoPTS(sGEOM, pts)
+                            If pelritoMaths.PointInActualPolygon(dPT, pts) Then
 
-                            PointInPolygon &= sJSON & Environment.NewLine
+                                PointInPolygon &= sJSON & Environment.NewLine
 
+                            End If
                         End If
+
                     End If
-
                 End If
-            End If
 
 
-        Loop While True
-        myReader.Close()
+            Loop While True
+        End Using
 
     End Function
 
 
     ''' <summary>
-    ''' Each index line holds a file name and four numbers. The named .JFL file in the index's
-    ''' folder is searched only when dPT passes the tests against those numbers.
+    ''' Each index line holds a file name and its extent: min X, min Y, max X, max Y. The named
+    ''' .JFL file in the index's folder is searched only when dPT lies strictly inside that extent.
     ''' </summary>
     Public Shared Function PointInPolygonGroup(ByVal sINX As String, ByVal dPT As pelritoMaths.dPT3d) As String
 
@@ -628,7 +628,7 @@ Public Class pelritoMaths
             Dim dMax As New dPT3d(pelritoUtils.getCSVFieldN(3, sline, ","), pelritoUtils.getCSVFieldN(4, sline, ","), 0)
 
             If dPT.X > dMin.X And dPT.X < dMax.X Then
-                If dPT.Y > dMax.Y And dPT.Y < dMin.Y Then
+                If dPT.Y > dMin.Y And dPT.Y < dMax.Y Then
                     Dim strFullPolyGonFiles As String
                     strFullPolyGonFiles = Path.GetDirectoryName(sINX) & "\" & sJFL & ".JFL"
                     Dim sShape As String = PointInPolygon(strFullPolyGonFiles, dPT)
