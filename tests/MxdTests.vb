@@ -74,6 +74,9 @@ Public Class MxdTests
         CallPrivate(mxd, "OpenMXD", sMap)
         CallPrivate(mxd, "ApplyEntityToMXD", "trees", "T3", File.ReadAllLines(sJFL)(2), NewInfo())
         Assert.Equal("T3,Yew,,,1 1 0,", Rows(sMap, "Trees").Last)
+        ' A shape of another type than the layer's is refused, and the feature keeps its own.
+        CallPrivate(mxd, "ApplyEntityToMXD", "Trees", "T1", "{_CLASS:""Tree"",_FOID:""T1"",_GEOM:""POLYGON(0 0,1 1,1 0)""},", NewInfo())
+        Assert.Equal("T1,Oak,,01/03/2026 10:00:00,5 6 7,yes", Rows(sMap, "Trees").First)
     End Sub
 
     <Fact>

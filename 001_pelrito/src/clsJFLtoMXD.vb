@@ -84,7 +84,8 @@ Partial Public Class clsJFLtoMXD
             Dim ESRIFeat As IFeature = Nothing
 
             ' With the default CreateNewFeature, an unmatched FOID yields a new feature that is
-            ' already stored, so Nothing only arrives if creation yields nothing.
+            ' already stored, so Nothing only arrives after a failed search or if creation yields
+            ' nothing.
             Dim esriharness = FindESRI(info, sFOID) 'returns a cached feature if found - or searches the table 
             ESRIFeat = esriharness
             If ESRIFeat Is Nothing Then
@@ -232,7 +233,7 @@ Partial Public Class clsJFLtoMXD
                 ESRIFeat.Shape = ESRIGeom
             End If
         Catch ex As Exception
-            ESRIFeat.Shape = Nothing
+            ' A shape the feature refuses leaves it the one it had.
             raiseError("Incorrect Geometry Type:" & pelritoUtils.ExtractJSONfield("_GEOM", sJSON) & " Error=" & ex.Message)
         End Try
     End Sub
@@ -276,8 +277,10 @@ Partial Public Class clsJFLtoMXD
                     Return ESRIFeat
                 End If
             Catch ex As Exception
-                ' After a search error, execution falls through and a new feature is created.
+                ' After a search error no feature is created, as the FOID may already stand in the
+                ' layer.
                 raiseError("FOID Search Error:" & "'" & sFOID & "'" & ex.Message)
+                Return Nothing
             End Try
         End If
         'No real FOID - create a new feature
@@ -336,6 +339,7 @@ Partial Public Class clsJFLtoMXD
             End If
         Catch ex As Exception
             raiseError(ex.Message())
+            Return False
         End Try
         Return True
     End Function
@@ -387,13 +391,14 @@ Partial Public Class clsJFLtoMXD
         Dim sCompany As String = pelritoUtils.GetConfigSetting("COMPANY")
         If sCompany.ToUpper = "ORDNANCESURVEY" Then bUpdateOSIDs = True
 
+        Dim sr As StreamReader = Nothing
         Try
             Dim sLastMXDfile As String = ""
             Dim info As classInfo = Nothing
 
             initialise()
             raiseMessage("Initialised OK")
-            Dim sr As StreamReader = New StreamReader(sJFL)
+            sr = New StreamReader(sJFL)
             Do
                 Dim sLine As String = sr.ReadLine
                 If sLine Is Nothing Then Exit Do
@@ -422,10 +427,10 @@ Partial Public Class clsJFLtoMXD
 
                     If sJobID <> "" Then
 
-                        ' Trim removes leading and trailing lowercase "s", so "Trees" gives
-                        ' "CV_Tree" and "sites" gives "CV_ite". The layer and document stay
-                        ' remapped for all later lines.
-                        sESRILayer = "CV_" & sClass.Trim("s"c)
+                        ' TrimEnd removes trailing lowercase "s", so "Trees" gives "CV_Tree" and
+                        ' "sites" gives "CV_site". The layer and document stay remapped for all
+                        ' later lines.
+                        sESRILayer = "CV_" & sClass.TrimEnd("s"c)
                         sMXDfile = System.IO.Path.GetDirectoryName(sMXDfile) & "\" & sJobID & ".MXD"
                         info.mxdFile = sMXDfile
                         raiseMessage("Remapped MXD:" & sMXDfile & " layer " & sESRILayer)
@@ -460,7 +465,8 @@ Partial Public Class clsJFLtoMXD
             iCount = -1
             Diagnostics.Trace.Write(ex.Message)
         Finally
-            ' Runs even after an exception, so the document is always closed.
+            ' Runs even after an exception, so the input file and the document are always closed.
+            If Not sr Is Nothing Then sr.Close()
             shutdown()
         End Try
         raiseMessage("ESRI Commit Completed")
@@ -469,6 +475,8 @@ Partial Public Class clsJFLtoMXD
 
     Private Function ESRIToWKT(ByVal ESRIFeature As IFeature, esriGeomType As esriGeometryType) As String
         Dim ESRIGeom As IGeometry = ESRIFeature.Shape
+        ' A feature without a shape exports an empty one.
+        If ESRIGeom Is Nothing Then Return ""
         If esriGeomType = esriGeometryType.esriGeometryPoint Then
             Dim ESRIPoint As Point = ESRIGeom
             Dim Z As Double = ESRIPoint.Z
@@ -608,9 +616,8 @@ Partial Public Class clsJFLtoMXD
             raiseMessage("Initialised OK")
             info = New classInfo
             info.mxdFile = sMXDfile
-            ' Add throws if this layer name is already a key from an earlier call on this
-            ' instance, which ends the call with -1.
-            classDictionary.Add(sESRILayer.ToUpper, info)
+            ' A layer name that an earlier call on this instance used takes the new info.
+            classDictionary(sESRILayer.ToUpper) = info
             If info.mxdFile <> "" Then
                 ' sLastMXDfile is always empty at this point, so the document is always opened
                 ' here.

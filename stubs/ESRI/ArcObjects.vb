@@ -250,6 +250,11 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Return _shape
             End Get
             Set(ByVal value As IGeometry)
+                ' A layer holds shapes of its own geometry type alone.
+                Dim tLayer As Type = If(_fc.ShapeType = esriGeometryType.esriGeometryPoint, GetType(Point), If(_fc.ShapeType = esriGeometryType.esriGeometryPolygon, GetType(Polygon), GetType(Polyline)))
+                If value IsNot Nothing AndAlso value.GetType IsNot tLayer Then
+                    Throw New ArgumentException("The shape's geometry type is not the layer's")
+                End If
                 _shape = value
             End Set
         End Property
@@ -289,6 +294,8 @@ Namespace ESRI.ArcGIS.Geodatabase
                 _row("SHAPE") = PointText(_shape)
             ElseIf TypeOf _shape Is PointCollection Then
                 _row("SHAPE") = String.Join(";", CType(_shape, PointCollection).Points.Select(AddressOf PointText))
+            Else
+                _row("SHAPE") = DBNull.Value
             End If
             _fc.Document.Save()
         End Sub
