@@ -95,7 +95,7 @@ Public Class clsJFLtoPostGIS
     Private Function ForceClosed(sGEOM As String) As String
         Dim pts As New List(Of pelritoMaths.dPT3d)
         pelritoMaths.WKTtoPTS(sGEOM, pts)
-        pts.Add(pts.First)
+        If pts.Count > 0 Then pts.Add(pts.First)
         Dim sNew = pelritoMaths.PolyLinetoWKT(pts, True)
         Return sNew
     End Function
@@ -113,8 +113,7 @@ Public Class clsJFLtoPostGIS
     End Function
     Private Function CreateRecord(sSourceTable As String, sFOIDField As String, sFOID As String, sGEOMfield As String, sGEOM As String) As Boolean
         Dim sSRID As String = ""
-        Dim sSql As String = "SELECT COUNT(*) FROM " & sSourceTable & " WHERE " & PGsafeFieldName(sFOIDField) & "='" & PGquote(sFOID) & "' LIMIT 1"
-        sSql = PostGISizeSQL(sSql)
+        Dim sSql As String = PostGISizeSQL("SELECT COUNT(*) FROM " & sSourceTable & " WHERE " & PGsafeFieldName(sFOIDField)) & "='" & PGquote(sFOID) & "' LIMIT 1"
         AddLog(" " & sSql)
         Dim iCount As Integer = 0
         Try
@@ -132,8 +131,7 @@ Public Class clsJFLtoPostGIS
 #End Region
 
         If iCount = 0 Then
-            sSql = "INSERT INTO " & sSourceTable & "(" & PGsafeFieldName(sFOIDField) & "," & PGsafeFieldName(sGEOMfield) & ") values ('" & PGquote(sFOID) & "',ST_GeomFromText('" & PGquote(sGEOM) & "'" & sSRID & "))"
-            sSql = PostGISizeSQL(sSql)
+            sSql = PostGISizeSQL("INSERT INTO " & sSourceTable & "(" & PGsafeFieldName(sFOIDField) & "," & PGsafeFieldName(sGEOMfield) & ")") & " values ('" & PGquote(sFOID) & "',ST_GeomFromText('" & PGquote(sGEOM) & "'" & sSRID & "))"
             AddLog(" " & sSql)
             Dim cmd As New NpgsqlCommand(sSql, _myConnection)
             Try
@@ -145,8 +143,7 @@ Public Class clsJFLtoPostGIS
                 Return False
             End Try
         ElseIf iCount = 1 Then
-            sSql = "UPDATE " & sSourceTable & " SET " & PGsafeFieldName(sGEOMfield) & " = ST_GeomFromText('" & PGquote(sGEOM) & "'" & sSRID & ") WHERE " & PGsafeFieldName(sFOIDField) & "='" & PGquote(sFOID) & "'"
-            sSql = PostGISizeSQL(sSql)
+            sSql = PostGISizeSQL("UPDATE " & sSourceTable & " SET " & PGsafeFieldName(sGEOMfield)) & " = ST_GeomFromText('" & PGquote(sGEOM) & "'" & sSRID & ") WHERE " & PostGISizeSQL(PGsafeFieldName(sFOIDField)) & "='" & PGquote(sFOID) & "'"
             AddLog(" " & sSql)
             Dim cmd As New NpgsqlCommand(sSql, _myConnection)
             Try
@@ -207,8 +204,7 @@ Public Class clsJFLtoPostGIS
             Dim sParentForeignKeyField As String = pelritoUtils.getCSVField(2, sLATESTINSPECTIONdetails, ",")
 
             Dim sParentFOID As String = pelritoUtils.ExtractJSONfield(sParentImageField, sJSONLine)
-            Dim sSql As String = "UPDATE " & sParentTable & " SET " & PGsafeFieldName(sParentForeignKeyField) & "='" & PGquote(sInspectionFOID) & "' WHERE " & PGsafeFieldName(sParentImageField) & "='" & PGquote(sParentFOID) & "'"
-            sSql = PostGISizeSQL(sSql)
+            Dim sSql As String = PostGISizeSQL("UPDATE " & sParentTable & " SET " & PGsafeFieldName(sParentForeignKeyField)) & "='" & PGquote(sInspectionFOID) & "' WHERE " & PostGISizeSQL(PGsafeFieldName(sParentImageField)) & "='" & PGquote(sParentFOID) & "'"
             AddLog("INSPECTIONUPDATE: " & sSql)
             Dim cmd As New NpgsqlCommand(sSql, _myConnection)
             Try
@@ -274,38 +270,41 @@ Public Class clsJFLtoPostGIS
         End If
         Dim iCount As Integer = 0
         Dim sr As New IO.StreamReader(sJFL)
-        Do
-            Dim sLine As String = sr.ReadLine
-            If sLine Is Nothing Then Exit Do
-            Dim sFOID As String = pelritoUtils.ExtractJSONfield("_FOID", sLine)
-            Dim sClass As String = pelritoUtils.ExtractJSONfield("_CLASS", sLine)
-            Dim sGeom As String = pelritoUtils.ExtractJSONfield("_GEOM", sLine)
-            If sClass = sCommitClass Then
-                '20Apr17 ADD THIS LINE TO CAPTURE ANY 1 NODE POLYGONS OR LINES
-                If sGeom.StartsWith("POLYGON") Or sGeom.StartsWith("LINESTRING") Then sGeom = EnsureMultipleNodes(sGeom)
-                If sGeom.StartsWith("POLYGON") Then sGeom = ForceClosed(sGeom)
-                If bIS3d Then
-                    sGeom = Force3D(sGeom)
-                Else
+        Try
+            Do
+                Dim sLine As String = sr.ReadLine
+                If sLine Is Nothing Then Exit Do
+                Dim sFOID As String = pelritoUtils.ExtractJSONfield("_FOID", sLine)
+                Dim sClass As String = pelritoUtils.ExtractJSONfield("_CLASS", sLine)
+                Dim sGeom As String = pelritoUtils.ExtractJSONfield("_GEOM", sLine)
+                If sClass = sCommitClass Then
+                    '20Apr17 ADD THIS LINE TO CAPTURE ANY 1 NODE POLYGONS OR LINES
+                    If sGeom.StartsWith("POLYGON") Or sGeom.StartsWith("LINESTRING") Then sGeom = EnsureMultipleNodes(sGeom)
+                    If sGeom.StartsWith("POLYGON") Then sGeom = ForceClosed(sGeom)
+                    If bIS3d Then
+                        sGeom = Force3D(sGeom)
+                    Else
 
-                    sGeom = Force2D(sGeom)
-                End If
+                        sGeom = Force2D(sGeom)
+                    End If
 
-                AddLog("Add:" & sClass & " FOID:" & sFOID)
-                If CreateRecord(sSourceTable, sFOIDField, sFOID, sGEOMField, sGeom) = False Then
-                    iCount = -1
-                    Exit Do
+                    AddLog("Add:" & sClass & " FOID:" & sFOID)
+                    If CreateRecord(sSourceTable, sFOIDField, sFOID, sGEOMField, sGeom) = False Then
+                        iCount = -1
+                        Exit Do
+                    End If
+                    AddAttributes(sSourceTable, sFOIDField, sFOID, sLine)
+                    If sLATESTINSPECTIONdetails <> "" Then
+                        UpdateParentWithFOID(sLATESTINSPECTIONdetails, sFOID, sLine)
+                    End If
+                    iCount = iCount + 1
                 End If
-                AddAttributes(sSourceTable, sFOIDField, sFOID, sLine)
-                If sLATESTINSPECTIONdetails <> "" Then
-                    UpdateParentWithFOID(sLATESTINSPECTIONdetails, sFOID, sLine)
-                End If
-                iCount = iCount + 1
-            End If
-            Dim bDummy As Boolean = True
-        Loop
-        sr.Close()
-        DisconnectNow()
+                Dim bDummy As Boolean = True
+            Loop
+        Finally
+            sr.Close()
+            DisconnectNow()
+        End Try
         Return iCount
     End Function
     Private Function IsGarroRexFeature(sFeatureClass As String) As Boolean
@@ -438,15 +437,16 @@ Public Class clsJFLtoPostGIS
         If _myConnection Is Nothing Then Return 0
         Dim iRecordCount As Integer = 0
         Dim sLogSQL = sSQL
+        Dim reader As NpgsqlDataReader = Nothing
+        Dim swOutputfile As IO.StreamWriter = Nothing
 
         Try
             Console.WriteLine(" SSQL:" & sSQL)
             Dim cmd As New NpgsqlCommand(sSQL, _myConnection)
             cmd.CommandTimeout = 1200
-            Dim reader As NpgsqlDataReader
             ' Execute the command and obtain a data reader 
             reader = cmd.ExecuteReader()
-            Dim swOutputfile As New IO.StreamWriter(sFile)
+            swOutputfile = New IO.StreamWriter(sFile)
             Do While reader.Read
                 Dim sFOID = ExportHelper.mkJSONpair("_FOID", reader.GetValue(0).ToString)
                 Dim sGEOM As String = reader.GetValue(1).ToString
@@ -509,6 +509,8 @@ Public Class clsJFLtoPostGIS
             reader.Close()
             swOutputfile.Close()
         Catch ex As Exception
+            If Not swOutputfile Is Nothing Then swOutputfile.Close()
+            If Not reader Is Nothing Then reader.Close()
             pelritoUtils.ShowError("POSTGIS Error:" & ex.Message & ":" & sLogSQL)
             Return -1
         End Try
@@ -560,6 +562,7 @@ Public Class clsJFLtoPostGIS
             DisconnectNow()
         Catch ex As Exception
             pelritoUtils.ShowError("Test Failed:" & sSQL & Environment.NewLine & ex.Message)
+            DisconnectNow()
             Return -1
         End Try
         Return iCount
