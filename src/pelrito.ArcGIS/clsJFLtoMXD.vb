@@ -1,8 +1,6 @@
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS
-Imports System.Threading.Thread
 Imports System.IO
-Imports System.Runtime.InteropServices
 
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
@@ -80,14 +78,11 @@ Partial Public Class clsJFLtoMXD
 
         Try
             Dim ESRIFC As IFeatureClass = info.ESRIFC
-            Dim ESRITable As ITable = TryCast(ESRIFC, ITable)
-            Dim ESRIFeat As IFeature = Nothing
 
             ' With the default CreateNewFeature, an unmatched FOID yields a new feature that is
             ' already stored, so Nothing only arrives after a failed search or if creation yields
             ' nothing.
-            Dim esriharness = FindESRI(info, sFOID) 'returns a cached feature if found - or searches the table 
-            ESRIFeat = esriharness
+            Dim ESRIFeat As IFeature = FindESRI(info, sFOID) 'returns a cached feature if found - or searches the table 
             If ESRIFeat Is Nothing Then
                 Exit Sub
             End If
@@ -122,10 +117,7 @@ Partial Public Class clsJFLtoMXD
     End Sub
     Private Function makeEsriGeometry(ByVal sGEOM As String, ByVal esriGeomType As esriGeometryType) As IGeometry
         Dim ESRIGeom As IGeometry = Nothing
-        Dim bEnoughPointsToMakeGeom As Boolean = False
-        Dim iDimension As Integer = -1
         If sGEOM.Length > 0 Then
-            bEnoughPointsToMakeGeom = True
             ' A point is built only when the layer is a point layer; otherwise Nothing is returned
             ' and the existing shape is kept. Polygons and lines are built whatever the layer
             ' type.
@@ -295,14 +287,12 @@ Partial Public Class clsJFLtoMXD
                 ' is ignored.
                 Dim fieldIndex As Integer = ESRIFC.FindField("FOID")
                 If fieldIndex > -1 Then
-                    If fieldIndex > -1 Then
-                        If ESRIFeat.Fields.Field(fieldIndex).Editable Then
-                            Try
-                                ESRIFeat.Value(fieldIndex) = sFOID
-                            Catch ex As Exception
+                    If ESRIFeat.Fields.Field(fieldIndex).Editable Then
+                        Try
+                            ESRIFeat.Value(fieldIndex) = sFOID
+                        Catch ex As Exception
 
-                            End Try
-                        End If
+                        End Try
                     End If
                 End If
             End If
@@ -511,12 +501,8 @@ Partial Public Class clsJFLtoMXD
         'QueryFilter
         Try
             Dim ESRIFC As IFeatureClass = info.ESRIFC
-            Dim ESRITable As ITable = TryCast(ESRIFC, ITable)
-            Dim ESRIFeat As IFeature = Nothing
-
 
             'first we query the DB for features with a blank lookup 
-            Dim ESRIFCX As IFeatureClass = info.ESRIFC
             Dim ESRIFeatX As Feature = Nothing
             'first - look for a real FOID
             Try
@@ -533,7 +519,7 @@ Partial Public Class clsJFLtoMXD
                 ElseIf sFilter.StartsWith("WHERE") Then
                     ESRIQuery.WhereClause = sFilter.Substring(6)
                 End If
-                ESRIFeatCursor = ESRIFCX.Search(ESRIQuery, False)
+                ESRIFeatCursor = ESRIFC.Search(ESRIQuery, False)
                 ESRIFeatX = ESRIFeatCursor.NextFeature
                 Do While Not ESRIFeatX Is Nothing
                     raiseMessage("Exporting Feature:" & "'" & ESRIFeatX.OID)

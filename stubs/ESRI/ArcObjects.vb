@@ -86,9 +86,6 @@ End Namespace
 
 Namespace ESRI.ArcGIS.Geodatabase
 
-    Public Interface ITable
-    End Interface
-
     Public Interface IQueryFilter
         Property WhereClause As String
     End Interface
@@ -164,7 +161,7 @@ Namespace ESRI.ArcGIS.Geodatabase
     ''' number from 1.
     ''' </summary>
     Public Class FeatureClass
-        Implements IFeatureClass, ITable
+        Implements IFeatureClass
         Friend ReadOnly Table As DataTable
         Friend ReadOnly Document As Carto.MapDocument
 
