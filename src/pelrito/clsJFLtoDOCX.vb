@@ -200,7 +200,6 @@ Public Class clsJFLtoDOCX
                 UpDateParagraphText(Par, sJSON, bProcessPhotos, PageBreakNeeded)
             Else If Node.Type = Word.NodeType.Table Then
                 Dim Tab As Word.Table = Node
-                Tab.GetAllParagraphs()
                 For Each Par As Word.Paragraph In Tab.GetAllParagraphs
                     UpDateParagraphText(Par, sJSON, bProcessPhotos, PageBreakNeeded)
                 Next
@@ -232,9 +231,8 @@ Public Class clsJFLtoDOCX
         If sTemplate.ToUpper.Contains(".DOCX") Then DocTemp = Word.Document.ReadDOCX(sTemplate) Else If sTemplate.ToUpper.Contains(".DOC") Then DocTemp = Word.Document.ReadDOC(sTemplate) Else If sTemplate.ToUpper.Contains(".RTF") Then DocTemp = Word.Document.ReadRTF(sTemplate)
         If DocTemp.Sections.GetTables.Count > 0 Then
             T = DocTemp.Sections.GetTables(0)
-            For Each Line As String In ta : Dim R As New Word.Row
-
-                R = T.Rows(1).Copy()
+            For Each Line As String In ta
+                Dim R As Word.Row = T.Rows(1).Copy()
                 For i As Integer = 0 To R.Cells.Count - 1
                     ChangeCellText(R.Cells(i), pelritoUtils.getCSVField(i, Line, ","))
                 Next
@@ -303,7 +301,6 @@ Public Class clsJFLtoDOCX
                 ElseIf pNode.Type = Word.NodeType.Table Then
                     Dim t As Word.Table = pNode
                     Debug.Print("table <" & t.TableText & ">")
-                    t.GetAllParagraphs()
                     For Each P As Word.Paragraph In t.GetAllParagraphs
                         If P.Text.StartsWith("<LINK") Then ReplaceLinkWithImage(P)
                     Next
@@ -388,19 +385,19 @@ Public Class clsJFLtoDOCX
     Private Function GenerateMissingMarkerPostSummary(ByVal sJFL As String, ByVal sTemplateDOCX As String, ByVal sExportFolder As String) As Integer
         Dim rtnV As Integer = 0
         Dim sDOCX As String
-        Dim sRDG As IO.StreamReader
+        Dim srJFL As IO.StreamReader
         ' The .sum file sits beside the job file and is overwritten on each run. Each row is X,Y
         ' to one decimal, class, FOID part and strip map number. Only Present exactly "No" counts
         ' as missing.
         Dim sSUMFile As String = Path.GetDirectoryName(sJFL) & "\MissingMarkerPostSummary.sum"
-        Dim sWtR As StreamWriter
+        Dim swSUM As StreamWriter
 
-        sRDG = New IO.StreamReader(sJFL)
-        sWtR = New StreamWriter(sSUMFile)
+        srJFL = New IO.StreamReader(sJFL)
+        swSUM = New StreamWriter(sSUMFile)
         While True
-            Dim sLine As String = (sRDG.ReadLine)
+            Dim sLine As String = srJFL.ReadLine
             If sLine Is Nothing Then Exit While
-            Dim sCLASS As String = (pelritoUtils.ExtractJSONfield("_CLASS", sLine))
+            Dim sCLASS As String = pelritoUtils.ExtractJSONfield("_CLASS", sLine)
             If sCLASS.StartsWith("MarkerPost") Then
                 If pelritoUtils.ExtractJSONfield("Present", sLine) = "No" Then
                     Dim sGEOM As String = pelritoUtils.ExtractJSONfield("_GEOM", sLine)
@@ -410,12 +407,12 @@ Public Class clsJFLtoDOCX
 
                     sFOID = pelritoUtils.getCSVField(2, sFOID, "-")
                     Dim sExcept As String = Pt.X.ToString("0.0") & "," & Pt.Y.ToString("0.0") & "," & sCLASS & "," & sFOID & "," & sSMapNo
-                    sWtR.WriteLine(sExcept)
+                    swSUM.WriteLine(sExcept)
                 End If
             End If
         End While
-        sRDG.Close()
-        sWtR.Close()
+        srJFL.Close()
+        swSUM.Close()
         sDOCX = sExportFolder & "\" & System.IO.Path.GetFileName(sTemplateDOCX)
         ConvertTabletoDOCX(sSUMFile, sTemplateDOCX, sDOCX)
         Return rtnV
@@ -424,16 +421,16 @@ Public Class clsJFLtoDOCX
     Private Function GenerateDepthOfCoverReport(ByVal sJFL As String, ByVal sTemplateDOCX As String, ByVal sExportFolder As String) As Integer
         Dim rtnV As Integer = 0
         Dim sDOCX As String
-        Dim sRDG As IO.StreamReader
+        Dim srJFL As IO.StreamReader
         Dim sSUMFile As String = Path.GetDirectoryName(sJFL) & "\DepthOfCoverExceptionReport.sum"
-        Dim sWtR As StreamWriter
+        Dim swSUM As StreamWriter
 
-        sRDG = New IO.StreamReader(sJFL)
-        sWtR = New StreamWriter(sSUMFile)
+        srJFL = New IO.StreamReader(sJFL)
+        swSUM = New StreamWriter(sSUMFile)
         While True
-            Dim sLine As String = (sRDG.ReadLine)
+            Dim sLine As String = srJFL.ReadLine
             If sLine Is Nothing Then Exit While
-            Dim sCLASS As String = (pelritoUtils.ExtractJSONfield("_CLASS", sLine))
+            Dim sCLASS As String = pelritoUtils.ExtractJSONfield("_CLASS", sLine)
             If sCLASS = "RD8K" Then
                 Dim sGEOM As String = pelritoUtils.ExtractJSONfield("_GEOM", sLine)
                 Dim Pt As pelritoMaths.dPT3d = pelritoMaths.WKTtoPT(sGEOM)
@@ -453,12 +450,12 @@ Public Class clsJFLtoDOCX
                 End If
                 If sExcept <> "" Then
                     sExcept = Pt.X.ToString("0.0") & "," & Pt.Y.ToString("0.0") & "," & sExcept & "," & sDepth & "," & sFOID & "," & sSMapNo
-                    sWtR.WriteLine(sExcept)
+                    swSUM.WriteLine(sExcept)
                 End If
             End If
         End While
-        sRDG.Close()
-        sWtR.Close()
+        srJFL.Close()
+        swSUM.Close()
         sDOCX = sExportFolder & "\" & System.IO.Path.GetFileName(sTemplateDOCX)
         ConvertTabletoDOCX(sSUMFile, sTemplateDOCX, sDOCX)
         Return rtnV
@@ -469,14 +466,14 @@ Public Class clsJFLtoDOCX
         ' Rows 0 to 6 are the categories written below and columns 0 to 3 are the post types.
         Dim MPType(6, 4) As Integer
         Dim sDOCX As String
-        Dim sRDG As IO.StreamReader
+        Dim srJFL As IO.StreamReader
         Dim sSUMFile As String = Path.GetDirectoryName(sJFL) & "\MarkerPostSummary.sum"
 
-        sRDG = New IO.StreamReader(sJFL)
+        srJFL = New IO.StreamReader(sJFL)
         While True
-            Dim sLine As String = (sRDG.ReadLine)
+            Dim sLine As String = srJFL.ReadLine
             If sLine Is Nothing Then Exit While
-            Dim sCLASS As String = (pelritoUtils.ExtractJSONfield("_CLASS", sLine))
+            Dim sCLASS As String = pelritoUtils.ExtractJSONfield("_CLASS", sLine)
             If sCLASS.StartsWith("MarkerPost") Then
                 ' MPT has no initializer and is declared inside the loop, so VB keeps its value
                 ' between iterations. A class containing none of the four names takes the type of
@@ -504,9 +501,9 @@ Public Class clsJFLtoDOCX
                 If bException Then MPType(5, MPT) = MPType(5, MPT) + 1
             End If
         End While
-        sRDG.Close()
+        srJFL.Close()
 
-        Dim sWtR As New StreamWriter(sSUMFile)
+        Dim swSUM As New StreamWriter(sSUMFile)
         For i As Integer = 0 To 6
             Dim sAll As String = ""
             If i = 0 Then sAll = "Post Missing,"
@@ -521,9 +518,9 @@ Public Class clsJFLtoDOCX
             For j As Integer = 0 To 3
                 sAll = sAll & MPType(i, j) & ","
             Next
-            sWtR.WriteLine(sAll)
+            swSUM.WriteLine(sAll)
         Next
-        sWtR.Close()
+        swSUM.Close()
         sDOCX = sExportFolder & "\" & System.IO.Path.GetFileName(sTemplateDOCX)
         ConvertTabletoDOCX(sSUMFile, sTemplateDOCX, sDOCX)
 
@@ -566,7 +563,7 @@ Public Class clsJFLtoDOCX
 
 
     Public Function ConvertJFLtoDOCX(ByVal sJFL As String, ByVal sDOCX As String, ByVal bOpen As Boolean) As Boolean
-        Dim sRDG As IO.StreamReader
+        Dim srJFL As IO.StreamReader
         Dim sTemplateDOCX As String
         Dim sSpecial As String
         ' Per-record documents go into "<name>_Files" beside the output. Old .docx parts there are
@@ -576,7 +573,7 @@ Public Class clsJFLtoDOCX
         Dim bProcessPhotos As Boolean = True, bFeaturePlusLabel As Boolean
 
         _sSource = sJFL
-        sRDG = New IO.StreamReader(sJFL)
+        srJFL = New IO.StreamReader(sJFL)
         System.IO.Directory.CreateDirectory(sJPhotos)
 
         pelritoUtils.DeleteFiles(sJPhotos, "*.docx")
@@ -609,9 +606,9 @@ Public Class clsJFLtoDOCX
 
         _myExportHelper.ReadJPGOptions(sJPhotos)
         While True
-            Dim sLine As String = (sRDG.ReadLine)
+            Dim sLine As String = srJFL.ReadLine
             If sLine Is Nothing Then Exit While
-            Dim sCLASS As String = (pelritoUtils.ExtractJSONfield("_CLASS", sLine))
+            Dim sCLASS As String = pelritoUtils.ExtractJSONfield("_CLASS", sLine)
             Dim sFOID As String = ""
             If sCLASS <> "" Then
                 sFOID = pelritoUtils.ExtractJSONfield("_FOID", sLine)
@@ -635,7 +632,7 @@ Public Class clsJFLtoDOCX
                 End If
             End If
         End While
-        sRDG.Close()
+        srJFL.Close()
 
         If iFileFlag = 1 Then
             CompileMasterLineWalkingDocument(sJPhotos)

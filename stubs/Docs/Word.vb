@@ -575,10 +575,6 @@ Namespace Word
     Public Class Row
         Friend ReadOnly Element As W.TableRow
 
-        Public Sub New()
-            Me.New(New W.TableRow)
-        End Sub
-
         Friend Sub New(ByVal e As W.TableRow)
             Element = e
         End Sub
