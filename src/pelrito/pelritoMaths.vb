@@ -321,7 +321,7 @@ Public Class pelritoMaths
             dRad = dSpacing * i
             For j = 0 To 360 Step 5
                 pLine = New pelritoMaths.dPT3d(0, 0, 0)
-                pelritoMaths.BrgDistCalc2D(dCentre.X, dCentre.Y, pelritoMaths.asRads(Convert.ToDouble(j)), dRad, pLine.X, pLine.Y)
+                pelritoMaths.BrgDistCalc2D(dCentre.X, dCentre.Y, pelritoMaths.asRads(j), dRad, pLine.X, pLine.Y)
                 newgeom.Add(New pelritoMaths.dPT3d(pLine))
             Next j
         Next i
@@ -372,9 +372,6 @@ Public Class pelritoMaths
         For i = 0 To iCols
             pelritoMaths.BrgDistCalc2D(pBase.X, pBase.Y, dBrngBase - Math.PI / 2, dSpacing * i, pt.X, pt.Y)
             Dim ptA As New pelritoMaths.dPT3d(0, 0, 0)
-            Dim ptB As New pelritoMaths.dPT3d(0, 0, 0)
-            Dim ptC As New pelritoMaths.dPT3d(0, 0, 0)
-            Dim ptD As New pelritoMaths.dPT3d(0, 0, 0)
             For j = 0 To iRows
                 pelritoMaths.BrgDistCalc2D(pt.X, pt.Y, dBrngBase, j * dSpacing, ptA.X, ptA.Y)
                 newGeom.Add(New pelritoMaths.dPT3d(ptA.X, ptA.Y, 0))
@@ -386,8 +383,6 @@ Public Class pelritoMaths
         For j = 1 To iRows
             Dim ptA As New pelritoMaths.dPT3d(0, 0, 0)
             Dim ptB As New pelritoMaths.dPT3d(0, 0, 0)
-            Dim ptC As New pelritoMaths.dPT3d(0, 0, 0)
-            Dim ptD As New pelritoMaths.dPT3d(0, 0, 0)
             pelritoMaths.BrgDistCalc2D(pBase.X, pBase.Y, dBrngBase, dSpacing * j, ptA.X, ptA.Y)
             newGeom.Add(New pelritoMaths.dPT3d(ptA.X, ptA.Y, 0))
             pelritoMaths.BrgDistCalc2D(ptA.X, ptA.Y, dBrngBase - Math.PI / 2, dGridWidth, ptB.X, ptB.Y)
@@ -438,7 +433,6 @@ Public Class pelritoMaths
     Public Shared Function PolyLineMidPoint(ByVal pts As List(Of pelritoMaths.dPT3d)) As pelritoMaths.dPT3d
         Dim dTotLength As Double
         dTotLength = pelritoMaths.CalcTotalLength(pts, False)
-        PolyLineMidPoint = New pelritoMaths.dPT3d(0, 0, 0)
         PolyLineMidPoint = pelritoMaths.CalcXYDownLine(pts, dTotLength / 2, 0)
 
     End Function
@@ -450,7 +444,7 @@ Public Class pelritoMaths
     ''' </summary>
     Public Shared Function int2l(ByVal pl1a As pelritoMaths.dPT3d, ByVal pl1b As pelritoMaths.dPT3d, ByVal pl2a As pelritoMaths.dPT3d, ByVal pl2b As pelritoMaths.dPT3d, ByVal pipt As pelritoMaths.dPT3d) As Boolean
 
-        Dim C, A1, B1, C1, A2, B2, C2, denom, num1, num2 As Double
+        Dim C, C1, C2, num1, num2 As Double
         Const dPrec As Double = 0.00001
 
         ' Get the lines
@@ -529,7 +523,7 @@ Public Class pelritoMaths
     ''' not be empty.
     ''' </summary>
     Public Shared Function PointInActualPolygon(ByVal dPT As pelritoMaths.dPT3d, ByVal pts As List(Of pelritoMaths.dPT3d)) As Boolean
-        Dim iNumNodes, i As Integer
+        Dim i As Integer
         Dim pLine As New pelritoMaths.dPT3d(dPT)
         Dim pNorthLine As New pelritoMaths.dPT3d(dPT.X, dPT.Y + 10000000, dPT.Z)
         Dim aRef, bRef As New pelritoMaths.dPT3d
@@ -546,8 +540,6 @@ Public Class pelritoMaths
         If dPT.Y < extent.pLL.Y Then Return False
         If dPT.Y > extent.pUR.Y Then Return False
 
-
-        iNumNodes = 0
         For i = 1 To pts.Count - 1
             aRef = pts(i - 1)
             bRef = pts(i)
@@ -681,7 +673,7 @@ Public Class pelritoMaths
         dChainageAtNearestPt = 9999.9
         dChnSum = 0
 
-        Dim dl, dlen, dMinDist As Double
+        Dim dl, dlen As Double
 
 
         For i = 0 To pts.Count - 2 ' there is one less segment than nodes
@@ -858,15 +850,12 @@ Public Class pelritoMaths
 
         Dim ptA As New dPT3d
         Dim ptB As New dPT3d
-        Dim nodes0 As New List(Of dPT3d)
-        Dim dlen, b As Double
+        Dim b As Double
         For i = 1 To nodes.Count - 1
-            nodes0.Clear()
             ptA = nodes(i - 1)
             ptB = nodes(i)
 
             b = GetBearing(ptA.X, ptA.Y, ptB.X, ptB.Y)
-            dlen = GetDist(ptA.X, ptA.Y, ptB.X, ptB.Y)
 
             Dim nA As New dPT3d
             Dim nB As New dPT3d
