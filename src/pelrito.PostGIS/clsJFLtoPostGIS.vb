@@ -74,9 +74,7 @@ Public Class clsJFLtoPostGIS
     Private Sub ReadDBeg()
     End Sub
     Private Function PostGISizeSQL(sSql As String) As String
-        Dim t = sSql.Replace("[", Chr(34))
-        Dim s = t.Replace("]", Chr(34))
-        Return s
+        Return sSql.Replace("[", Chr(34)).Replace("]", Chr(34))
 
     End Function
     Private Function PGquote(sVal As String) As String
@@ -96,8 +94,7 @@ Public Class clsJFLtoPostGIS
         Dim pts As New List(Of pelritoMaths.dPT3d)
         pelritoMaths.WKTtoPTS(sGEOM, pts)
         If pts.Count > 0 Then pts.Add(pts.First)
-        Dim sNew = pelritoMaths.PolyLinetoWKT(pts, True)
-        Return sNew
+        Return pelritoMaths.PolyLinetoWKT(pts, True)
     End Function
     Private Function EnsureMultipleNodes(sGEOM As String) As String
         'to avoid the strange case of a single pt line or polygon - which pgRouting playes up with.
@@ -166,9 +163,9 @@ Public Class clsJFLtoPostGIS
     Private Function AddAttributes(sSourceTable As String, sFOIDField As String, sFOID As String, sJSON As String) As Boolean
         Dim iErrs As Integer = 0
 
-        Dim Hlist = pelritoUtils.ExtractJSONFieldNames(sJSON)
+        Dim lsNames = pelritoUtils.ExtractJSONFieldNames(sJSON)
         Dim sReport As String = ""
-        For Each sField In Hlist
+        For Each sField In lsNames
             If sField.StartsWith("_") Then Continue For
             Dim sVal = pelritoUtils.ExtractJSONfield(sField, sJSON)
             If sVal.ToUpper.EndsWith(".JPG") Then
@@ -247,9 +244,7 @@ Public Class clsJFLtoPostGIS
         Return sNew
     End Function
     Private Function Force2D(sGEOM As String) As String
-        Dim sNew As String = pelritoMaths.To2D(sGEOM)
-
-        Return sNew
+        Return pelritoMaths.To2D(sGEOM)
     End Function
     Public Function clsJFLtoPOSTGIS(sJFL As String, sSourceFile As String, sCommitClass As String, sSourceTable As String, sFOIDField As String, sGEOMField As String, bIS3d As Boolean, sLATESTINSPECTIONdetails As String) As Integer
 
@@ -299,7 +294,6 @@ Public Class clsJFLtoPostGIS
                     End If
                     iCount = iCount + 1
                 End If
-                Dim bDummy As Boolean = True
             Loop
         Finally
             sr.Close()
@@ -370,18 +364,18 @@ Public Class clsJFLtoPostGIS
         sOrigJSN = sOrigJSN.Replace(Chr(34) & "," & Chr(34), Chr(34) & "^" & Chr(34))
         'attempt to kmaticize
         Dim sAry() As String = sOrigJSN.Split("^")
-        Dim sJSNwallpaper As String = ""
+        Dim sKmaticJSN As String = ""
         For Each sEntry In sAry
             sEntry = sEntry.Replace(Chr(34), "")
             Dim sField As String = pelritoUtils.getCSVField(0, sEntry, ":").Trim
-            Dim sVal As String = pelritoUtils.getCSVRemainingFields(1, sEntry, ":").trim
+            Dim sVal As String = pelritoUtils.getCSVRemainingFields(1, sEntry, ":").Trim
             sVal = sVal.Trim(",")
             If sField <> "" Then
-                sJSNwallpaper = sJSNwallpaper & ExportHelper.mkJSONpair(sField, sVal) & ","
+                sKmaticJSN = sKmaticJSN & ExportHelper.mkJSONpair(sField, sVal) & ","
             End If
 
         Next
-        Return sJSNwallpaper.Trim(",")
+        Return sKmaticJSN.Trim(",")
 
     End Function
     Private Function SplitJSONIntoMultiFields(sValue As String, sGEOM As String) As String
@@ -436,7 +430,6 @@ Public Class clsJFLtoPostGIS
 
         If _myConnection Is Nothing Then Return 0
         Dim iRecordCount As Integer = 0
-        Dim sLogSQL = sSQL
         Dim reader As NpgsqlDataReader = Nothing
         Dim swOutputfile As IO.StreamWriter = Nothing
 
@@ -495,11 +488,11 @@ Public Class clsJFLtoPostGIS
                     sStyle = "_STYLE:" & Chr(34) & sCustomStyle & Chr(34)
                 End If
 
-                Dim sNewLay = sb.ToString
+                Dim sAttributes = sb.ToString
 
-                sNewLay = sNewLay.Replace("_STYLE", "_OLDSTYLE")
+                sAttributes = sAttributes.Replace("_STYLE", "_OLDSTYLE")
 
-                Dim sJFLline As String = "{" & ExportHelper.mkJSONpair("_CLASS", sClass) & "," & sFOID & "," & sGEOMpair & "," & sStyle & "," & sNewLay & "},"
+                Dim sJFLline As String = "{" & ExportHelper.mkJSONpair("_CLASS", sClass) & "," & sFOID & "," & sGEOMpair & "," & sStyle & "," & sAttributes & "},"
 
                 If sRestyleField <> "" Then ExportHelper.RestyleOnAttribute(sJFLline, sRestyleField, sClass)
                 If _bAlwaysSendGray Then sJFLline = UpdateStyleColor(sJFLline, "Gray")
@@ -511,7 +504,7 @@ Public Class clsJFLtoPostGIS
         Catch ex As Exception
             If Not swOutputfile Is Nothing Then swOutputfile.Close()
             If Not reader Is Nothing Then reader.Close()
-            pelritoUtils.ShowError("POSTGIS Error:" & ex.Message & ":" & sLogSQL)
+            pelritoUtils.ShowError("POSTGIS Error:" & ex.Message & ":" & sSQL)
             Return -1
         End Try
         Return iRecordCount
@@ -588,7 +581,6 @@ Public Class clsJFLtoPostGIS
             cmd.CommandTimeout = 600
             Dim reader As NpgsqlDataReader = cmd.ExecuteReader()
             Do While reader.Read
-                Dim sb2 As New System.Text.StringBuilder
                 For x = 0 To reader.FieldCount - 1
                     Try
                         'DateTiem /coordinate error control
@@ -597,9 +589,7 @@ Public Class clsJFLtoPostGIS
                         sb.Append(reader.GetString(x) & vbTab)
                     Catch ex As Exception
                         Try
-                            Dim result As [String]
-                            result = reader.GetValue(x).ToString
-                            sb.Append(result & vbTab)
+                            sb.Append(reader.GetValue(x).ToString & vbTab)
                         Catch
                             sb.Append("err>")
                             sMark = 7
@@ -806,7 +796,6 @@ Public Class clsJFLtoPostGIS
                 UpdateGlobalParent(sSourceTable, sClass, sLine)
                 iCount = iCount + 1
             End If
-            Dim bDummy As Boolean = True
         Loop
         sr.Close()
         DisconnectNow()
